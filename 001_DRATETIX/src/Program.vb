@@ -657,7 +657,7 @@ Partial Module Program
             .ShrinkToFit = False
             .Font.Size = 9
             .Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.FromArgb(139, 0, 0))
-            .Font.Color = ColorTranslator.FromHtml("#eeeeee")
+            .Font.Color = ColorTranslator.ToOle(ColorTranslator.FromHtml("#eeeeee"))
             .Value = "DALVARA"
         End With
         System.Threading.Thread.Sleep(speed)

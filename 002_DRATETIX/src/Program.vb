@@ -359,8 +359,8 @@ Module Program
     End Sub
 
     Public Sub Cal_Comp()
-        Dim myRng_2 As String = mySheet.Names.Item("Cell_UpLength").RefersToRange.Address
-        Dim myRng_1 As String = mySheet.Names.Item("Cell_LowLength").RefersToRange.Address
+        Dim myRng_2 As String = mySheet.Names.Item("Cell_UpWeight").RefersToRange.Address
+        Dim myRng_1 As String = mySheet.Names.Item("Cell_lowWeight").RefersToRange.Address
         Dim myRng As String
         Dim myFml As String
 
@@ -397,7 +397,7 @@ Module Program
                 Ext()
             End If
             ' The first layer where the upward load reaches the downward load holds the balance
-            ' point. Cal_Find then splits that layer.
+            ' point. Cal_Detail then splits that layer.
             If mySheet.Names.Item("Cell_UpLoad").RefersToRange.Value >= mySheet.Names.Item("Cell_LowLoad").RefersToRange.Value Then
                 Exit Do
             End If
@@ -405,7 +405,7 @@ Module Program
         Loop
     End Sub
 
-    Public Sub Cal_Find()
+    Public Sub Cal_Detail()
         Dim StartCol = RngData_Col1 + RngData_ColNum - 1
         '空行
         DoMark(1, 0)
@@ -438,7 +438,7 @@ Module Program
         ' The downward load is rebuilt to start at the lower half (KeyRow + 1) and run through the
         ' end-bearing row.
         Dim myRng As String = mySheet.Cells(KeyRow + 1, Col_Fric1).Address & ":" & mySheet.Cells(RngData_Row1 + RngData_RowNum - 2, Col_Fric1).Address
-        Dim myRng_1 As String = mySheet.Names.Item("Cell_LowLength").RefersToRange.Address
+        Dim myRng_1 As String = mySheet.Names.Item("Cell_lowWeight").RefersToRange.Address
         fml = "=SUM(" & myRng & ")-" & myRng_1
         mySheet.Names.Item("Cell_LowLoad").RefersToRange.Formula = fml
 
