@@ -61,7 +61,7 @@ Public Class ProgramTests
     <InlineData("001_DRATETIX", "LowLoadBelow99")>
     <InlineData("001_DRATETIX", "LowLoadNearCapacity")>
     <InlineData("001_DRATETIX", "Shallow")>
-    <InlineData("001_DRATETIX", "SevenColumns")>
+    <InlineData("001_DRATETIX", "NineColumns")>
     <InlineData("001_DRATETIX", "MissingName")>
     <InlineData("001_DRATETIX", "NoWorkbook")>
     <InlineData("001_DRATETIX", "NoCrossing")>
@@ -75,9 +75,13 @@ Public Class ProgramTests
             Return
         End If
         Dim ws As IXLWorksheet = r.Book.Worksheets.Single(Function(s) Cell(s, "Cell_Scr").GetString() = Failed)
-        ' Only the search past the last layer ("no position") fills the upper length down to it.
-        If which = "NoCrossing" Then Assert.Equal(12.0, Cell(ws, "Cell_UpLength").GetDouble(), 6)
-        If which = "Shallow" Then Assert.True(Cell(ws, "Cell_UpLength").IsEmpty())
+        ' Only the search past the last layer ("no position") fills the upper length, down to the
+        ' bottom; every other refusal comes before the search.
+        If which = "NoCrossing" Then
+            Assert.Equal(12.0, Cell(ws, "Cell_UpLength").GetDouble(), 6)
+        Else
+            Assert.True(Cell(ws, "Cell_UpLength").IsEmpty())
+        End If
     End Sub
 
     Private Shared Sub Spoil(ws As IXLWorksheet, which As String)
@@ -86,7 +90,7 @@ Public Class ProgramTests
             Case "LowLoadBelow99" : Cell(ws, "Cell_LowLoad").Value = 50
             Case "LowLoadNearCapacity" : Cell(ws, "Cell_LowLoad").Value = 1900
             Case "Shallow" : Named(ws, "Col_Thick").Range(1, 1, 4, 1).Value = 0.5
-            Case "SevenColumns" : ws.DefinedName("Rng_Data").SetRefersTo("'DALVARA-Sheet'!$B$5:$H$10")
+            Case "NineColumns" : ws.DefinedName("Rng_Data").SetRefersTo("'DALVARA-Sheet'!$B$5:$J$10")
             Case "MissingName" : ws.DefinedNames.Delete("Rng_Web")
             Case "NoCrossing" : Cell(ws, "Cell_UnitBear").Value = 100000
         End Select
