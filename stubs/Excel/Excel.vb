@@ -80,7 +80,6 @@ Public Class Workbooks
     Public Function Open(Filename As String) As Workbook
         Dim wb As New Workbook(app, Filename)
         books.Add(wb)
-        app.ActiveSheet = New Worksheet(wb, wb.Book.Worksheets.First())
         Return wb
     End Function
 
@@ -153,8 +152,7 @@ Public Class Worksheet
         Get
             Dim first As Range = If(TypeOf Cell1 Is Range, Cell1, Resolve(CStr(Cell1)))
             If Cell2 Is Nothing Then Return first
-            Dim last As Range = If(TypeOf Cell2 Is Range, Cell2, Resolve(CStr(Cell2)))
-            Return New Range(Me, Sheet.Range(first.Xl.FirstCell().Address, last.Xl.LastCell().Address))
+            Return New Range(Me, Sheet.Range(first.Xl.FirstCell().Address, CType(Cell2, Range).Xl.LastCell().Address))
         End Get
     End Property
 
@@ -182,15 +180,14 @@ Public Class Worksheet
         End Get
     End Property
 
-    ''' <summary>Puts a copy, with its sheet-scoped names, before or after the given sheet and makes
-    ''' it the active sheet, named as Excel names a copy.</summary>
+    ''' <summary>Puts a copy, with its sheet-scoped names, after the given sheet and makes it the
+    ''' active sheet, named as Excel names a copy.</summary>
     Public Sub Copy(Optional Before As Object = Nothing, Optional After As Object = Nothing)
         Dim n As Integer = 2
         Do While Book.Book.Worksheets.Contains(Sheet.Name & " (" & n & ")")
             n += 1
         Loop
-        Dim pos As Integer = If(After IsNot Nothing, CType(After, Worksheet).Sheet.Position + 1, CType(Before, Worksheet).Sheet.Position)
-        Application.ActiveSheet = New Worksheet(Book, Sheet.CopyTo(Sheet.Name & " (" & n & ")", pos))
+        Application.ActiveSheet = New Worksheet(Book, Sheet.CopyTo(Sheet.Name & " (" & n & ")", CType(After, Worksheet).Sheet.Position + 1))
     End Sub
 
     Public Sub Activate()
@@ -317,11 +314,11 @@ Public Class Range
         End Get
     End Property
 
-    Public Function Resize(Optional RowSize As Object = Nothing, Optional ColumnSize As Object = Nothing) As Range
-        Return Block(Row, Column, If(RowSize Is Nothing, Xl.RowCount(), CInt(RowSize)), If(ColumnSize Is Nothing, Xl.ColumnCount(), CInt(ColumnSize)))
+    Public Function Resize(RowSize As Object, ColumnSize As Object) As Range
+        Return Block(Row, Column, CInt(RowSize), CInt(ColumnSize))
     End Function
 
-    Public Function Offset(Optional RowOffset As Object = Nothing, Optional ColumnOffset As Object = Nothing) As Range
+    Public Function Offset(RowOffset As Object, ColumnOffset As Object) As Range
         Return Block(Row + CInt(RowOffset), Column + CInt(ColumnOffset), Xl.RowCount(), Xl.ColumnCount())
     End Function
 
@@ -359,8 +356,8 @@ Public Class Range
         End Get
     End Property
 
-    ''' <summary>Nothing, a Double, a String or a Boolean for one cell; a 1-based two-dimensional
-    ''' array for a block. A written array fills the block; a written value fills every cell.</summary>
+    ''' <summary>Nothing, a Double or a String for one cell; a 1-based two-dimensional array for a
+    ''' block. A written array of that form fills the block; a written value fills every cell.</summary>
     Public Property Value As Object
         Get
             If Xl.RowCount() * Xl.ColumnCount() = 1 Then Return ToObject(Xl.FirstCell().Value)
@@ -376,7 +373,7 @@ Public Class Range
             Dim arr As Array = TryCast(value, Array)
             For r As Integer = 1 To Xl.RowCount()
                 For c As Integer = 1 To Xl.ColumnCount()
-                    Dim v As Object = If(arr Is Nothing, value, arr.GetValue(arr.GetLowerBound(0) + r - 1, arr.GetLowerBound(1) + c - 1))
+                    Dim v As Object = If(arr Is Nothing, value, arr.GetValue(r, c))
                     Xl.Cell(r, c).Value = If(v Is Nothing OrElse v.Equals(""), Blank.Value, XLCellValue.FromObject(v))
                 Next
             Next
@@ -387,9 +384,6 @@ Public Class Range
         Select Case v.Type
             Case XLDataType.Blank : Return Nothing
             Case XLDataType.Number : Return v.GetNumber()
-            Case XLDataType.Boolean : Return v.GetBoolean()
-            Case XLDataType.DateTime : Return v.GetDateTime()
-            Case XLDataType.Text : Return v.GetText()
             Case Else : Return v.ToString()
         End Select
     End Function
