@@ -547,7 +547,7 @@ Partial Module Program
             Dim calSheetName As String = "CAL" & Now().ToString("yyMMddHHmmss")
             Mysheet2.Name = calSheetName
             mySheet.Names.Item("Cell_Scr").RefersToRange.Value = ""
-            ' The original sheet is left with all protection flags False and an empty status cell.
+            ' The original sheet is left unprotected with an empty status cell.
             ' The copy becomes the working sheet and is locked.
             LockMySheet(0)
             mySheet = Mysheet2
@@ -672,7 +672,7 @@ Partial Module Program
             mySheet.Protect(LockPsd, True, True, True, True)
             mySheet.EnableSelection = XlEnableSelection.xlNoSelection
         Else
-            mySheet.Protect(LockPsd, False, False, False, False)
+            mySheet.Unprotect(LockPsd)
         End If
     End Sub
 

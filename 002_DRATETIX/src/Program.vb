@@ -600,7 +600,7 @@ Module Program
             mySheet.Protect(LockPsd, True, True, True, True)
             mySheet.EnableSelection = Excel.XlEnableSelection.xlNoSelection
         Else
-            mySheet.Protect(LockPsd, False, False, False, False)
+            mySheet.Unprotect(LockPsd)
         End If
     End Sub
 

@@ -194,12 +194,17 @@ Public Class Worksheet
         Application.ActiveSheet = Me
     End Sub
 
-    ''' <summary>Protects the sheet when Contents is True and unprotects it when False.</summary>
+    ''' <summary>Protects the sheet with the password, also when it is protected already.</summary>
     Public Sub Protect(Optional Password As Object = Nothing, Optional DrawingObjects As Object = Nothing,
                        Optional Contents As Object = Nothing, Optional Scenarios As Object = Nothing,
                        Optional UserInterfaceOnly As Object = Nothing)
+        Unprotect(Password)
+        Sheet.Protect(CStr(Password))
+    End Sub
+
+    ''' <summary>A sheet that is not protected stays so; a wrong password throws.</summary>
+    Public Sub Unprotect(Password As Object)
         If Sheet.IsProtected Then Sheet.Unprotect(CStr(Password))
-        If CBool(Contents) Then Sheet.Protect(CStr(Password))
     End Sub
 
     Public WriteOnly Property EnableSelection As XlEnableSelection

@@ -75,6 +75,7 @@ Public Class ProgramTests
             Return
         End If
         Dim ws As IXLWorksheet = r.Book.Worksheets.Single(Function(s) Cell(s, "Cell_Scr").GetString() = Failed)
+        Assert.False(ws.IsProtected)
         ' Only the search past the last layer ("no position") fills the upper length, down to the
         ' bottom; every other refusal comes before the search.
         If which = "NoCrossing" Then
