@@ -42,7 +42,7 @@ Public Class Form1
 
         ' The form is only as tall as the tabs plus header, centred vertically on the primary
         ' screen.
-        Me.Location = New Point(tabControlWidth, (screenBounds.Height - formheight - tabControlTop) \ 2)
+        Me.Location = New Point(0, (screenBounds.Height - formheight - tabControlTop) \ 2)
 
         Dim linkLabelWidth As Integer = CInt(ClientSize.Width / 10)
         Dim linkLabelHeight As Integer = CInt(linkLabelWidth * 0.3)

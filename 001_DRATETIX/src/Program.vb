@@ -17,7 +17,7 @@ Partial Module Program
     Public SheetName As String = "DALVARA-Sheet"
     Public ExeName As String = "DALVARA"
     Public td As Date = DateTime.Today()
-    Public tdnum As Long = td.Year() Mod 100 * 10000 + td.Month() * 100 + td.Day()
+    Public tdnum As Long = (td.Year() Mod 100) * 10000 + td.Month() * 100 + td.Day()
     ''' <summary>
     ''' The formulas written to the sheet use their own 3.14 literal, not this value.
     ''' </summary>
@@ -603,14 +603,17 @@ Partial Module Program
             MessageBoxIcon.Warning,
             MessageBoxDefaultButton.Button1,
             MessageBoxOptions.ServiceNotification)
+        ' Cancel ends the program here, so the EXCEL processes are killed only after OK.
+        If saveConfirm = System.Windows.Forms.DialogResult.Cancel Then
+            Err_info = ""
+            Ext()
+        End If
         Try
             Marshal.ReleaseComObject(userXl)
         Catch
         End Try
         userXl = Nothing
 
-        ' All EXCEL processes are killed whichever button was chosen. Cancel only decides whether
-        ' the program ends afterwards, so unsaved work in other workbooks is lost either way.
         Dim procs() As Process = Process.GetProcessesByName("EXCEL")
         For Each p In procs
             Try
@@ -619,10 +622,6 @@ Partial Module Program
             Catch
             End Try
         Next
-        If saveConfirm = System.Windows.Forms.DialogResult.Cancel Then
-            Err_info = ""
-            Ext()
-        End If
     End Sub
 
     Public Sub DoMark(ByVal y1 As Byte, ByVal y2 As Byte)

@@ -20,6 +20,7 @@ Public Class ProgramTests
     Public Sub Current_BalanceMode_SplitsTheCrossingLayerOnALockedCopy()
         Dim r As New Run("001_DRATETIX")
         Assert.Equal({"OK"}, r.Captions)
+        Assert.True(Not r.FormArea.IsEmpty AndAlso r.Display.Contains(r.FormArea), "form at " & r.FormArea.ToString())
         Dim org As IXLWorksheet = r.Book.Worksheet("DALVARA-Sheet")
         Dim cal As IXLWorksheet = r.Book.Worksheets.Single(Function(s) s.Name.StartsWith("CAL"))
         AssertSplit(cal)

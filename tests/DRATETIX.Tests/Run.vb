@@ -1,4 +1,6 @@
+Imports System.Drawing
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports ClosedXML.Excel
 Imports Xunit
 
@@ -14,6 +16,9 @@ Public Class Run
     Public ReadOnly Captions As New List(Of String)
     ''' <summary>The workbook that the run left, or Nothing.</summary>
     Public ReadOnly Book As XLWorkbook
+    ''' <summary>Where the program's form (Form1) last stood, and the display that it ran on.</summary>
+    Public FormArea As Rectangle
+    Public ReadOnly Display As Rectangle
 
     Private Shared ReadOnly Here As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
     ' tests/DRATETIX.Tests/bin/<Configuration>/net48
@@ -39,6 +44,8 @@ Public Class Run
 
         Dim p As Process = Process.Start(New ProcessStartInfo("mono", "DRATETIX.exe") With {.WorkingDirectory = dir, .UseShellExecute = False})
         Dim answered As New HashSet(Of String)
+        Dim size() As String = Xdotool("getdisplaygeometry").Split()
+        Display = New Rectangle(0, 0, CInt(size(0)), CInt(size(1)))
         Dim deadline As Date = Now.AddSeconds(90)
         Do Until p.WaitForExit(300)
             If Now > deadline Then
@@ -48,6 +55,10 @@ Public Class Run
             ' xdotool's own name search misses captions that are not Latin-1, so names are compared here.
             For Each w In Xdotool("search --maxdepth 1 --name .").Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
                 Dim caption As String = Xdotool("getwindowname " & w).Trim()
+                If caption = "Form1" Then
+                    Dim g As Match = Regex.Match(Xdotool("getwindowgeometry " & w), "(-?\d+),(-?\d+).*?(\d+)x(\d+)", RegexOptions.Singleline)
+                    FormArea = New Rectangle(CInt(g.Groups(1).Value), CInt(g.Groups(2).Value), CInt(g.Groups(3).Value), CInt(g.Groups(4).Value))
+                End If
                 If {"OK", "Error", "提示", "COM错误"}.Contains(caption) AndAlso answered.Add(w) Then
                     Captions.Add(caption)
                     Xdotool("key --window " & w & " Return")
