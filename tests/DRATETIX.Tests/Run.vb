@@ -57,7 +57,8 @@ Public Class Run
                 Dim caption As String = Xdotool("getwindowname " & w).Trim()
                 If caption = "Form1" Then
                     Dim g As Match = Regex.Match(Xdotool("getwindowgeometry " & w), "(-?\d+),(-?\d+).*?(\d+)x(\d+)", RegexOptions.Singleline)
-                    FormArea = New Rectangle(CInt(g.Groups(1).Value), CInt(g.Groups(2).Value), CInt(g.Groups(3).Value), CInt(g.Groups(4).Value))
+                    ' The window may have closed since its name was read.
+                    If g.Success Then FormArea = New Rectangle(CInt(g.Groups(1).Value), CInt(g.Groups(2).Value), CInt(g.Groups(3).Value), CInt(g.Groups(4).Value))
                 End If
                 If {"OK", "Error", "提示", "COM错误"}.Contains(caption) AndAlso answered.Add(w) Then
                     Captions.Add(caption)
