@@ -1,12 +1,5 @@
 Imports System.Threading
 Public Class Form1
-
-    ''' <summary>
-    ''' MyBase.OnLoad raises Load; without it Form1_Load never runs.
-    ''' </summary>
-    Protected Overrides Sub OnLoad(e As EventArgs)
-        MyBase.OnLoad(e)
-    End Sub
     Private lastHoverTabIndex As Integer = -1
     Private isLayouting As Boolean = False ' 防止重入布局
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -20,13 +13,11 @@ Public Class Form1
 
         '功能区
         Dim tabControlWidth As Integer = screenBounds.Width
-        Dim tabControlheight As Integer = tabControlWidth
         ' Example for a 1920-wide screen: tabheight 1080, tabwidth 213, header 53, formheight
         ' 1133, tabControlTop 32.
-        Dim tabheight As Integer = CInt(tabControlheight * 9 / 16)
-        Dim tabwidth As Integer = CInt(tabControlheight / 9)
+        Dim tabheight As Integer = CInt(tabControlWidth * 9 / 16)
+        Dim tabwidth As Integer = CInt(tabControlWidth / 9)
         Dim tabheaderHeight As Integer = CInt(tabwidth * 0.25)
-        Dim tabContentHeight As Integer = tabheaderHeight
         Dim formheight As Integer = tabheaderHeight + tabheight
         Dim tabControlTop As Integer = CInt(tabheaderHeight * 0.6)
         TabControl1.Location = New Point(0, tabControlTop)
@@ -44,8 +35,6 @@ Public Class Form1
         ' screen.
         Me.Location = New Point(0, (screenBounds.Height - formheight - tabControlTop) \ 2)
 
-        Dim linkLabelWidth As Integer = CInt(ClientSize.Width / 10)
-        Dim linkLabelHeight As Integer = CInt(linkLabelWidth * 0.3)
         Dim margin As Integer = tabheaderHeight
         LinkLabel1.Font = TabControl1.Font
         LinkLabel2.Font = TabControl1.Font
@@ -171,7 +160,7 @@ Public Class Form1
         Dim tabCtrl As TabControl = CType(sender, TabControl)
         Dim tabRect As Rectangle = tabCtrl.GetTabRect(e.Index)
 
-        ' ✅扩大绘制区域（左右加大）
+        ' 扩大绘制区域（左右加大）
         tabRect.X -= 2
         ' Widens the painted area by 2 px on each side.
         tabRect.Width += 4
@@ -185,8 +174,8 @@ Public Class Form1
 
         If isSelected Then
             e.Graphics.FillRectangle(Brushes.LightGray, tabRect)
-            Using boldFont As New Font(tabCtrl.Font, FontStyle.Regular)
-                e.Graphics.DrawString(tabCtrl.TabPages(e.Index).Text, boldFont, Brushes.Maroon, tabRect, stringFormat)
+            Using selectedFont As New Font(tabCtrl.Font, FontStyle.Regular)
+                e.Graphics.DrawString(tabCtrl.TabPages(e.Index).Text, selectedFont, Brushes.Maroon, tabRect, stringFormat)
             End Using
         Else
             e.Graphics.FillRectangle(Brushes.LightGray, tabRect)
