@@ -307,36 +307,35 @@ Partial Module Program
         Dim strFmla As String = ""
         Dim strFmla_S As String = ""
         Dim strBear As String = ""
-        Dim strUpFric As String = ""
-        Dim strThick As String = ""
-        Dim lenFmla As String = ""
+        Dim Fric_Adrs As String = ""
+        Dim strCellFmla As String = ""
+        Dim upLen_Adrs As String = ""
         Try
             Dim Dia As String = "Cell_Dia"
-            Dim Len_Fmla As String = ""
-            Dim Bear_Adrs As String = mySheet.Names.Item("Cell_Dia").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-            Dim Fric_Adrs As String = ""
+            Dim lowLen_Adrs As String = ""
+            Dim Dia_Adrs As String = mySheet.Names.Item("Cell_Dia").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+            Dim unitFric_Adrs As String = ""
+            Dim upCfc_Adrs As String = ""
             Dim thick_Adrs As String = ""
-            Dim upFric_Adrs As String = ""
             Dim mr1 As Range, mr2 As Range
             ' Each layer's friction is unit friction × thickness × Dia × 3.14, where Dia is the
-            ' workbook name Cell_Dia used directly in the formula. upFric_Adrs holds the thickness
-            ' cell and thick_Adrs holds the up-coefficient cell.
+            ' workbook name Cell_Dia used directly in the formula.
             For KeyRow = RngData_Row1 To (RngData_Row1 + RngData_RowNum - 3)
                 DoMark(1, 1)
                 strBear = mySheet.Names.Item("Cell_UnitBear").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-                Fric_Adrs = CType(mySheet.Cells(KeyRow, Col_UnitFric1), Range).Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-                upFric_Adrs = CType(mySheet.Cells(KeyRow, Col_Thick1), Range).Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-                thick_Adrs = CType(mySheet.Cells(KeyRow, Col_UpCfc1), Range).Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-                strUpFric = CType(mySheet.Cells(KeyRow, Col_Fric1), Range).Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-                strThick = "= " & Fric_Adrs & "*" & upFric_Adrs & "*" & Dia & "*3.14"
-                CType(mySheet.Cells(KeyRow, Col_Fric1), Range).Formula = strThick
-                strThick = "= " & strUpFric & "*" & thick_Adrs
-                CType(mySheet.Cells(KeyRow, Col_UpFric1), Range).Formula = strThick
+                unitFric_Adrs = CType(mySheet.Cells(KeyRow, Col_UnitFric1), Range).Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+                thick_Adrs = CType(mySheet.Cells(KeyRow, Col_Thick1), Range).Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+                upCfc_Adrs = CType(mySheet.Cells(KeyRow, Col_UpCfc1), Range).Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+                Fric_Adrs = CType(mySheet.Cells(KeyRow, Col_Fric1), Range).Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+                strCellFmla = "= " & unitFric_Adrs & "*" & thick_Adrs & "*" & Dia & "*3.14"
+                CType(mySheet.Cells(KeyRow, Col_Fric1), Range).Formula = strCellFmla
+                strCellFmla = "= " & Fric_Adrs & "*" & upCfc_Adrs
+                CType(mySheet.Cells(KeyRow, Col_UpFric1), Range).Formula = strCellFmla
             Next
             ' End bearing is unit bearing × Dia² × 3.14 / 4. It goes in the Fric column of the
             ' bearing row so the capacity sum below includes it.
-            strThick = "= " & strBear & "*" & Bear_Adrs & "^2*3.14/4"
-            CType(mySheet.Cells(RngData_RowNum + RngData_Row1 - 2, Col_Fric1), Range).Formula = strThick
+            strCellFmla = "= " & strBear & "*" & Dia_Adrs & "^2*3.14/4"
+            CType(mySheet.Cells(RngData_RowNum + RngData_Row1 - 2, Col_Fric1), Range).Formula = strCellFmla
 
             mr1 = CType(mySheet.Cells(RngData_Row1, Col_Fric1), Range)
             mr2 = CType(mySheet.Cells(RngData_Row1 + RngData_RowNum - 2, Col_Fric1), Range)
@@ -356,14 +355,14 @@ Partial Module Program
                 mySheet.Range("Cell_TotalDepth").Select()
                 Ext()
             End If
-            thick_Adrs = mySheet.Names.Item("Cell_Density").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-            lenFmla = mySheet.Names.Item("Cell_UpLength").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-            Len_Fmla = mySheet.Names.Item("Cell_LowLength").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+            Dim density_Adrs As String = mySheet.Names.Item("Cell_Density").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+            upLen_Adrs = mySheet.Names.Item("Cell_UpLength").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+            lowLen_Adrs = mySheet.Names.Item("Cell_LowLength").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
             ' Weight is density × length × Dia² × 3.14 × 10 / 4. Density 2.5, length 10 and Dia
             ' 0.8 give 125.6.
-            strFmla_S = "= " & thick_Adrs & "*" & lenFmla & "*" & Bear_Adrs & "^2*3.14*10/4"
+            strFmla_S = "= " & density_Adrs & "*" & upLen_Adrs & "*" & Dia_Adrs & "^2*3.14*10/4"
             mySheet.Names.Item("Cell_UpWeight").RefersToRange.Formula = strFmla_S
-            strFmla_S = "= " & thick_Adrs & "*" & Len_Fmla & "*" & Bear_Adrs & "^2*3.14*10/4"
+            strFmla_S = "= " & density_Adrs & "*" & lowLen_Adrs & "*" & Dia_Adrs & "^2*3.14*10/4"
             mySheet.Names.Item("Cell_LowWeight").RefersToRange.Formula = strFmla_S
 
             ' This pass only walks the row marker back up for display.
@@ -390,8 +389,8 @@ Partial Module Program
         Dim mr2 As Range
         Dim strFmla As String
         Dim strFmla_S As String
-        Dim strBear As String = mySheet.Names.Item("Cell_UpLength").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-        Dim strFric As String = mySheet.Names.Item("Cell_LowLength").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+        Dim upWeight_Adrs As String
+        Dim lowWeight_Adrs As String
 
         KeyRow = RngData_Row1
         Do
@@ -411,20 +410,20 @@ Partial Module Program
             strFmla = mySheet.Range("Cell_TotalDepth").Address(ReferenceStyle:=XlReferenceStyle.xlA1) & "-" & mySheet.Range("Cell_UpLength").Address(ReferenceStyle:=XlReferenceStyle.xlA1)
             strFmla_S = "= " & strFmla
             mySheet.Names.Item("Cell_LowLength").RefersToRange.Formula = strFmla_S
-            strBear = mySheet.Names.Item("Cell_Upweight").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-            strFric = mySheet.Names.Item("Cell_Lowweight").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+            upWeight_Adrs = mySheet.Names.Item("Cell_Upweight").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+            lowWeight_Adrs = mySheet.Names.Item("Cell_Lowweight").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
             mr1 = CType(mySheet.Cells(RngData_Row1, Col_UpFric1), Range)
             mr2 = CType(mySheet.Cells(KeyRow, Col_UpFric1), Range)
             strFmla = mr1.Address(ReferenceStyle:=XlReferenceStyle.xlA1) & ":" & mr2.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
             ' Upper load is the upper friction of the layers down to KeyRow plus the upper weight.
-            strFmla_S = "=SUM(" & strFmla & ")+" & strBear
+            strFmla_S = "=SUM(" & strFmla & ")+" & upWeight_Adrs
             mySheet.Names.Item("Cell_UpLoad").RefersToRange.Formula = strFmla_S
             mr1 = CType(mySheet.Cells(KeyRow + 1, Col_Fric1), Range)
             mr2 = CType(mySheet.Cells(RngData_Row1 + RngData_RowNum - 2, Col_Fric1), Range)
             strFmla = mr1.Address(ReferenceStyle:=XlReferenceStyle.xlA1) & ":" & mr2.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
             ' Lower load is the friction of the layers below KeyRow plus end bearing, minus the
             ' lower weight.
-            strFmla_S = "=SUM(" & strFmla & ")-" & strFric
+            strFmla_S = "=SUM(" & strFmla & ")-" & lowWeight_Adrs
             mySheet.Names.Item("Cell_LowLoad").RefersToRange.Formula = strFmla_S
             DoMark(1, 1)
             ' The LowLoad variable still holds the target read in Verify_Rngs. The cell now holds
@@ -443,7 +442,7 @@ Partial Module Program
             Else
                 ' Target mode accepts a lower load within 5% of the target. For a target of 1000,
                 ' any LP from 950 to 1050 finishes.
-                If (Math.Abs((CDbl(LowLoad) - LP) / LowLoad)) <= 0.05 Then
+                If (Math.Abs((LowLoad - LP) / LowLoad)) <= 0.05 Then
                     Ext()
                 End If
             End If
@@ -464,7 +463,7 @@ Partial Module Program
     End Sub
     Public Sub Cal_Detail()
         Dim EndCol As Integer = RngData_Col1 + RngData_ColNum - 1
-        ' With y2 = 0, DoMark only clears the previous marker.
+        ' With markRow = 0, DoMark only clears the previous marker.
         DoMark(1, 0)
         KeyLine = mySheet.Range(mySheet.Cells(KeyRow, RngData_Col1), mySheet.Cells(KeyRow, EndCol))
 
@@ -492,8 +491,8 @@ Partial Module Program
         mySheet.Cells(KeyRow + 1, Col_Thick1).Formula = strFmla
         mySheet.Cells(KeyRow, Col_Thick1).value = 0
         strFric = mySheet.Cells(KeyRow + 1, Col_Fric1).Address & ":" & mySheet.Cells(RngData_Row1 + RngData_RowNum - 2, Col_Fric1).Address
-        Dim strBear As String = mySheet.Names.Item("Cell_Lowweight").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
-        strFmla = "=SUM(" + strFric + ")-" + strBear
+        Dim lowWeight_Adrs As String = mySheet.Names.Item("Cell_Lowweight").RefersToRange.Address(ReferenceStyle:=XlReferenceStyle.xlA1)
+        strFmla = "=SUM(" + strFric + ")-" + lowWeight_Adrs
         mySheet.Names.Item("Cell_LowLoad").RefersToRange.Formula = strFmla
         Dim ending As Double = 0
         DoMark(1, 1)
@@ -549,9 +548,9 @@ Partial Module Program
             mySheet.Names.Item("Cell_Scr").RefersToRange.Value = ""
             ' The original sheet is left unprotected with an empty status cell.
             ' The copy becomes the working sheet and is locked.
-            LockMySheet(0)
+            LockMySheet(False)
             mySheet = Mysheet2
-            LockMySheet(1)
+            LockMySheet(True)
         Catch ex As Exception
             MessageBox.Show("备份失败：" & ex.Message, "提示", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
@@ -624,7 +623,7 @@ Partial Module Program
         Next
     End Sub
 
-    Public Sub DoMark(ByVal y1 As Byte, ByVal y2 As Byte)
+    Public Sub DoMark(ByVal y1 As Byte, ByVal markRow As Byte)
         ' The previous marker cell gets its saved background back and the previous row a thin
         ' black bottom border before the next row is marked.
         If (Not CellMark_last Is Nothing) Then
@@ -640,13 +639,11 @@ Partial Module Program
             End With
         End If
 
-        If y2 <> 1 Then
+        If markRow <> 1 Then
             Exit Sub
         End If
         NowLine = mySheet.Range(mySheet.Cells(KeyRow, RngData_Col1), mySheet.Cells(KeyRow, RngData_Col1 + RngData_ColNum - 1))
         NowLine.Select()
-        With NowLine.Borders(XlBordersIndex.xlEdgeBottom)
-        End With
 
         CellMark = CType(mySheet.Cells(KeyRow, mySheet.Names.Item("Cell_Org").RefersToRange.Column), Range)
 
@@ -680,7 +677,7 @@ Partial Module Program
             xlApp.Interactive = True
         End If
         If Not mySheet Is Nothing Then
-            LockMySheet(0)
+            LockMySheet(False)
         End If
         ' An empty Err_info, set when the user cancels the Excel cleanup prompt, ends the run
         ' without a message.
@@ -704,7 +701,7 @@ Partial Module Program
                 For Each key As String In LockNameList
                     mySheet.Range(key).Locked = True
                 Next key
-                LockMySheet(1)
+                LockMySheet(True)
                 With mySheet
                     .EnableSelection = XlEnableSelection.xlUnlockedCells
                 End With
