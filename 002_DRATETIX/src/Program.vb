@@ -95,11 +95,11 @@ Module Program
             Ext()
         End If
 
-        Dim TargetRow As Integer, TargetColumn, CellName As String
+        Dim TargetRow As Integer, TargetColumn As Integer, CellName As String
 
         CellName = "Cell_TotalDepth"
         TargetColumn = mySheet.Names.Item(CellName).RefersToRange.Column
-        If CDbl(TargetColumn) <> Col_Thick1 Then
+        If TargetColumn <> Col_Thick1 Then
             Err_info = "数据格式错误" & vbCrLf & "Data format error"
             mySheet.Range(CellName).Select()
             Ext()
@@ -114,7 +114,7 @@ Module Program
 
         CellName = "Cell_TotalCap"
         TargetColumn = mySheet.Names.Item(CellName).RefersToRange.Column
-        If CDbl(TargetColumn) <> Col_Fric1 Then
+        If TargetColumn <> Col_Fric1 Then
             Err_info = "数据格式错误" & vbCrLf & "Data format error"
             mySheet.Range(CellName).Select()
             Ext()
@@ -139,7 +139,7 @@ Module Program
                                                   "Cell_UpLoad", "Cell_UpWeight"}
         For Each Each_Cell As String In CellList
             TargetRow = mySheet.Names.Item(Each_Cell).RefersToRange.Row
-            Dim TargetCol As String = mySheet.Names.Item(Each_Cell).RefersToRange.Column
+            Dim TargetCol As Integer = mySheet.Names.Item(Each_Cell).RefersToRange.Column
             ' Input cells must lie outside the data block, because inserting rows and writing
             ' formulas there would overwrite them.
             If TargetRow >= RngData_Row1 AndAlso TargetRow <= EndRow _
@@ -278,58 +278,52 @@ Module Program
             .Font.Color = RGB(130, 0, 0)
             .Value = "www.calc.example"
         End With
-
-        Dim lx As Double = mySheet.Range("Rng_Logo").Left
-        Dim ly As Double = mySheet.Range("Rng_Logo").Top
-        Dim lw As Double = mySheet.Range("Rng_Logo").Width
-        Dim lh As Double = mySheet.Range("Rng_Logo").Height
     End Sub
 
     Public Sub Set_Fmls()
         Try
-            Dim f4 As String = ""
-            Dim f41 As String = ""
-            Dim f5 As String = ""
-            Dim f6 As String = ""
-            Dim f7 As String = ""
-            Dim f8 As String = ""
-            Dim t1_dia As String = "Cell_Dia"
-            Dim t2_dia As String = ""
-            Dim t3_dia As String = ""
-            Dim t_dia As String = mySheet.Names.Item(t1_dia).RefersToRange.Address
-            Dim t_dia_head As String = ""
+            Dim myRng As String = ""
+            Dim myFml As String = ""
+            Dim densityAddr As String = ""
+            Dim thickAddr As String = ""
+            Dim upCfcAddr As String = ""
+            Dim fricAddr As String = ""
+            Dim diaName As String = "Cell_Dia"
+            Dim unitBearAddr As String = ""
+            Dim diaAddr As String = mySheet.Names.Item(diaName).RefersToRange.Address
+            Dim unitFricAddr As String = ""
             ' Only layer rows are covered here. The row after them (Row1 + RowNum - 2) is end
             ' bearing and the last row is totals.
             For KeyRow = RngData_Row1 To RngData_Row1 + RngData_RowNum - 3
                 DoMark(1, 1)
                 '******************************************************** 
                 '摩擦力
-                t3_dia = mySheet.Names.Item("Cell_UnitBear").RefersToRange.Address
-                t_dia_head = mySheet.Cells(KeyRow, Col_UnitFric1).Address
-                f6 = mySheet.Cells(KeyRow, Col_Thick1).Address
-                f7 = mySheet.Cells(KeyRow, Col_UpCfc1).Address
-                f8 = mySheet.Cells(KeyRow, Col_Fric1).Address
+                unitBearAddr = mySheet.Names.Item("Cell_UnitBear").RefersToRange.Address
+                unitFricAddr = mySheet.Cells(KeyRow, Col_UnitFric1).Address
+                thickAddr = mySheet.Cells(KeyRow, Col_Thick1).Address
+                upCfcAddr = mySheet.Cells(KeyRow, Col_UpCfc1).Address
+                fricAddr = mySheet.Cells(KeyRow, Col_Fric1).Address
                 ' Side friction = unit friction × thickness × π × diameter. The diameter is
                 ' written as the name Cell_Dia, not as a cell address.
-                f41 = "= " & t_dia_head & "*" & f6 & "*" & t1_dia & "*3.14"
-                mySheet.Cells(KeyRow, Col_Fric1).Formula = f41
-                f41 = "= " & f8 & "*" & f7
-                mySheet.Cells(KeyRow, Col_UpFric1).Formula = f41
+                myFml = "= " & unitFricAddr & "*" & thickAddr & "*" & diaName & "*3.14"
+                mySheet.Cells(KeyRow, Col_Fric1).Formula = myFml
+                myFml = "= " & fricAddr & "*" & upCfcAddr
+                mySheet.Cells(KeyRow, Col_UpFric1).Formula = myFml
             Next
             ' End bearing = unit bearing × diameter² × π / 4, written into the row just below the
             ' last layer.
-            f41 = "= " & t3_dia & "*" & t_dia & "^2*3.14/4"
-            mySheet.Cells(RngData_RowNum + RngData_Row1 - 2, Col_Fric1).Formula = f41
+            myFml = "= " & unitBearAddr & "*" & diaAddr & "^2*3.14/4"
+            mySheet.Cells(RngData_RowNum + RngData_Row1 - 2, Col_Fric1).Formula = myFml
             ' The total capacity sums the layer rows and the end-bearing row.
-            f4 = mySheet.Cells(RngData_Row1, Col_Fric1).Address & ":" &
+            myRng = mySheet.Cells(RngData_Row1, Col_Fric1).Address & ":" &
                           mySheet.Cells(RngData_Row1 + RngData_RowNum - 2, Col_Fric1).Address
-            f41 = "=SUM(" & f4 & ")"
-            mySheet.Names.Item("Cell_TotalCap").RefersToRange.Formula = f41
+            myFml = "=SUM(" & myRng & ")"
+            mySheet.Names.Item("Cell_TotalCap").RefersToRange.Formula = myFml
             '总长度 **************************************************************
-            f4 = mySheet.Cells(RngData_Row1, Col_Thick1).Address & ":" &
+            myRng = mySheet.Cells(RngData_Row1, Col_Thick1).Address & ":" &
                           mySheet.Cells(RngData_Row1 + RngData_RowNum - 3, Col_Thick1).Address
-            f41 = "=SUM(" & f4 & ")"
-            mySheet.Names.Item("Cell_TotalDepth").RefersToRange.Formula = f41
+            myFml = "=SUM(" & myRng & ")"
+            mySheet.Names.Item("Cell_TotalDepth").RefersToRange.Formula = myFml
 
             ' A total layer thickness under 3 stops the run.
             If mySheet.Names.Item("Cell_TotalDepth").RefersToRange.Value < 3 Then
@@ -338,13 +332,13 @@ Module Program
                 Ext()
             End If
             '单重 ***************************************************************
-            f5 = mySheet.Names.Item("Cell_Density").RefersToRange.Address
-            Dim f2 As String = mySheet.Names.Item("Cell_UpLength").RefersToRange.Address
-            Dim f3 As String = mySheet.Names.Item("Cell_LowLength").RefersToRange.Address
-            f41 = "= " & f5 & "*" & f2 & "*" & t_dia & "^2*3.14*10/4"
-            mySheet.Names.Item("Cell_UpWeight").RefersToRange.Formula = f41
-            f41 = "= " & f5 & "*" & f3 & "*" & t_dia & "^2*3.14*10/4"
-            mySheet.Names.Item("Cell_LowWeight").RefersToRange.Formula = f41
+            densityAddr = mySheet.Names.Item("Cell_Density").RefersToRange.Address
+            Dim upLengthAddr As String = mySheet.Names.Item("Cell_UpLength").RefersToRange.Address
+            Dim lowLengthAddr As String = mySheet.Names.Item("Cell_LowLength").RefersToRange.Address
+            myFml = "= " & densityAddr & "*" & upLengthAddr & "*" & diaAddr & "^2*3.14*10/4"
+            mySheet.Names.Item("Cell_UpWeight").RefersToRange.Formula = myFml
+            myFml = "= " & densityAddr & "*" & lowLengthAddr & "*" & diaAddr & "^2*3.14*10/4"
+            mySheet.Names.Item("Cell_LowWeight").RefersToRange.Formula = myFml
 
             ' This walks the marker back up to the first layer. It leaves KeyRow at RngData_Row1 -
             ' 1.
@@ -359,8 +353,8 @@ Module Program
     End Sub
 
     Public Sub Cal_Comp()
-        Dim myRng_2 As String = mySheet.Names.Item("Cell_UpWeight").RefersToRange.Address
-        Dim myRng_1 As String = mySheet.Names.Item("Cell_lowWeight").RefersToRange.Address
+        Dim upWeightAddr As String = mySheet.Names.Item("Cell_UpWeight").RefersToRange.Address
+        Dim lowWeightAddr As String = mySheet.Names.Item("Cell_lowWeight").RefersToRange.Address
         Dim myRng As String
         Dim myFml As String
 
@@ -384,11 +378,11 @@ Module Program
             mySheet.Names.Item("Cell_LowLength").RefersToRange.Formula = myFml
             '计算总载荷   ***************************************************************************
             myRng = mySheet.Cells(RngData_Row1, Col_UpFric1).Address & ":" & mySheet.Cells(KeyRow, Col_UpFric1).Address
-            myFml = "=SUM(" & myRng & ")+" & myRng_2
+            myFml = "=SUM(" & myRng & ")+" & upWeightAddr
             mySheet.Names.Item("Cell_UpLoad").RefersToRange.Formula = myFml
             ' The downward sum starts one row below KeyRow and includes the end-bearing row.
             myRng = mySheet.Cells(KeyRow + 1, Col_Fric1).Address & ":" & mySheet.Cells(RngData_Row1 + RngData_RowNum - 2, Col_Fric1).Address
-            myFml = "=SUM(" & myRng & ")-" & myRng_1
+            myFml = "=SUM(" & myRng & ")-" & lowWeightAddr
             mySheet.Names.Item("Cell_LowLoad").RefersToRange.Formula = myFml
             DoMark(1, 1)
             ' A difference within 30 (in load units) counts as balanced and ends the run as a
@@ -406,16 +400,16 @@ Module Program
     End Sub
 
     Public Sub Cal_Detail()
-        Dim StartCol = RngData_Col1 + RngData_ColNum - 1
+        Dim EndCol = RngData_Col1 + RngData_ColNum - 1
         '空行
         DoMark(1, 0)
         Dim lastRowRng As Excel.Range
-        lastRowRng = mySheet.Range(mySheet.Cells(KeyRow, RngData_Col1), mySheet.Cells(KeyRow, StartCol))
+        lastRowRng = mySheet.Range(mySheet.Cells(KeyRow, RngData_Col1), mySheet.Cells(KeyRow, EndCol))
         ' Only the data columns are shifted down, so cells outside the block keep their rows.
-        mySheet.Range(mySheet.Cells(KeyRow + 1, RngData_Col1), mySheet.Cells(KeyRow + 1, StartCol)).Insert(Excel.XlInsertShiftDirection.xlShiftDown)
+        mySheet.Range(mySheet.Cells(KeyRow + 1, RngData_Col1), mySheet.Cells(KeyRow + 1, EndCol)).Insert(Excel.XlInsertShiftDirection.xlShiftDown)
         Dim newRowRng As Excel.Range
         '将上一行的格式复制到新行
-        newRowRng = mySheet.Range(mySheet.Cells(KeyRow + 1, RngData_Col1), mySheet.Cells(KeyRow + 1, StartCol))
+        newRowRng = mySheet.Range(mySheet.Cells(KeyRow + 1, RngData_Col1), mySheet.Cells(KeyRow + 1, EndCol))
         ' The count must grow before Set_Fmls, so its loops and SUM ranges include the inserted
         ' row.
         RngData_RowNum += 1
@@ -431,15 +425,15 @@ Module Program
         ' The lower half gets the original thickness minus whatever the upper cell holds, so the
         ' two always add up to the old layer. Example: 2.5 with an upper part of 0.3 gives 2.2
         ' below.
-        Dim fml As String = "=" & CStr(upThick) & "-" & addr
+        Dim fml As String = "=" & upThick & "-" & addr
         mySheet.Cells(KeyRow + 1, Col_Thick1).Formula = fml
         mySheet.Cells(KeyRow, Col_Thick1).value = 0
 
         ' The downward load is rebuilt to start at the lower half (KeyRow + 1) and run through the
         ' end-bearing row.
         Dim myRng As String = mySheet.Cells(KeyRow + 1, Col_Fric1).Address & ":" & mySheet.Cells(RngData_Row1 + RngData_RowNum - 2, Col_Fric1).Address
-        Dim myRng_1 As String = mySheet.Names.Item("Cell_lowWeight").RefersToRange.Address
-        fml = "=SUM(" & myRng & ")-" & myRng_1
+        Dim lowWeightAddr As String = mySheet.Names.Item("Cell_lowWeight").RefersToRange.Address
+        fml = "=SUM(" & myRng & ")-" & lowWeightAddr
         mySheet.Names.Item("Cell_LowLoad").RefersToRange.Formula = fml
 
         upThick = 0
@@ -513,7 +507,7 @@ Module Program
             Else
                 z = New IntPtr(1)
             End If
-            Dim success = SetWindowPos(xlHwnd, z, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE)
+            SetWindowPos(xlHwnd, z, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE)
 
         Catch
         End Try
@@ -557,13 +551,12 @@ Module Program
         Next
     End Sub
 
-    Public Sub DoMark(y1 As Byte, y2 As Byte)
+    Public Sub DoMark(y1 As Byte, markRow As Byte)
         ' The last mark cell is emptied, so anything in the Cell_Date column of a visited row is
         ' lost.
         If CellMark_last IsNot Nothing Then
-            Dim ck = CellMark_last
-            ck.Value = ""
-            ck.Interior.Color = CellBgColor1
+            CellMark_last.Value = ""
+            CellMark_last.Interior.Color = CellBgColor1
         End If
         If LastLine IsNot Nothing Then
             With LastLine.Borders(Excel.XlBordersIndex.xlEdgeBottom)
@@ -571,12 +564,10 @@ Module Program
                 .Color = ColorTranslator.ToOle(Color.FromArgb(0, 0, 0))
             End With
         End If
-        ' When y2 = 0 this only clears the previous mark and does not mark a new row.
-        If y2 = 1 Then
+        ' When markRow = 0 this only clears the previous mark and does not mark a new row.
+        If markRow = 1 Then
             NowLine = mySheet.Range(mySheet.Cells(KeyRow, RngData_Col1), mySheet.Cells(KeyRow, RngData_Col1 + RngData_ColNum - 1))
             NowLine.Select()
-            With NowLine.Borders(Excel.XlBordersIndex.xlEdgeBottom)
-            End With
 
             CellMark = mySheet.Cells(KeyRow, mySheet.Names.Item("Cell_Date").RefersToRange.Column)
             With (CellMark)
@@ -620,7 +611,7 @@ Module Program
             Dim cap As String
             ' The default Err_info is this "Finished" text, so calling Ext without setting
             ' Err_info counts as success. That path needs NowLine, which is only set by a DoMark
-            ' call with y2 = 1.
+            ' call with markRow = 1.
             If Err_info = "计算完成  Finished" Then
                 NowLine.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlDouble
 

@@ -456,47 +456,6 @@ Public Class Range
             Return New Border(Xl.LastRow().Style.Border)
         End Get
     End Property
-
-    ' Points, from the column widths (in characters) and row heights before and inside the range.
-    Private Function Widths(first As Integer, last As Integer) As Double
-        Dim w As Double = 0
-        For c As Integer = first To last
-            w += (Ws.Sheet.Column(c).Width * 7 + 5) * 0.75
-        Next
-        Return w
-    End Function
-
-    Private Function Heights(first As Integer, last As Integer) As Double
-        Dim h As Double = 0
-        For r As Integer = first To last
-            h += Ws.Sheet.Row(r).Height
-        Next
-        Return h
-    End Function
-
-    Public ReadOnly Property Left As Double
-        Get
-            Return Widths(1, Column - 1)
-        End Get
-    End Property
-
-    Public ReadOnly Property Top As Double
-        Get
-            Return Heights(1, Row - 1)
-        End Get
-    End Property
-
-    Public ReadOnly Property Width As Double
-        Get
-            Return Widths(Column, Column + Xl.ColumnCount() - 1)
-        End Get
-    End Property
-
-    Public ReadOnly Property Height As Double
-        Get
-            Return Heights(Row, Row + Xl.RowCount() - 1)
-        End Get
-    End Property
 End Class
 
 ''' <summary>Colours are OLE colour numbers (blue, green, red from the high byte down), as RGB()
