@@ -22,7 +22,6 @@ Partial Module Program
                 CleanAllExcelOnMissingTarget(userXl)
             Else
                 xlApp = userXl
-                isUserOwnedXl = True
             End If
         End If
         If xlApp Is Nothing Then
@@ -82,16 +81,12 @@ Partial Module Program
     End Sub
 
     ''' <summary>
-    ''' Detaches the close guard and releases the program's references to Excel. Excel is quit
-    ''' only when asked and when the program started it.
+    ''' Detaches the close guard and releases the program's references to Excel.
     ''' </summary>
     Public Sub CleanUpCom(ByVal closeXl As Boolean)
         If eventAttached AndAlso xlApp IsNot Nothing Then
             RemoveHandler xlApp.WorkbookBeforeClose, AddressOf App_WorkbookBeforeClose
             eventAttached = False
-        End If
-        If closeXl AndAlso Not isUserOwnedXl AndAlso xlApp IsNot Nothing Then
-            xlApp.Quit()
         End If
         For Each comObj As Object In New Object() {mySheet, myBook, xlApp}
             Try

@@ -60,12 +60,6 @@ Public Class Application
             Return 0
         End Get
     End Property
-
-    ''' <summary>Closes every workbook without saving, as Excel's Quit does once changes are
-    ''' discarded.</summary>
-    Public Sub Quit()
-        Workbooks.Clear()
-    End Sub
 End Class
 
 Public Class Workbooks
@@ -91,10 +85,6 @@ Public Class Workbooks
         For Each wb In books
             wb.Book.Save()
         Next
-    End Sub
-
-    Friend Sub Clear()
-        books.Clear()
     End Sub
 End Class
 
@@ -352,8 +342,7 @@ Public Class Range
     End Property
 
     ''' <summary>$A$1 for one cell, $A$1:$B$2 for a block.</summary>
-    Public ReadOnly Property Address(Optional RowAbsolute As Object = True, Optional ColumnAbsolute As Object = True,
-                                     Optional ReferenceStyle As XlReferenceStyle = XlReferenceStyle.xlA1) As String
+    Public ReadOnly Property Address(Optional ReferenceStyle As XlReferenceStyle = XlReferenceStyle.xlA1) As String
         Get
             Dim a As String = Xl.FirstCell().Address.ToStringFixed()
             If Xl.RowCount() * Xl.ColumnCount() > 1 Then a &= ":" & Xl.LastCell().Address.ToStringFixed()
@@ -402,7 +391,7 @@ Public Class Range
     End Property
 
     ''' <summary>Shifts the cells of this range's columns down by its own height.</summary>
-    Public Sub Insert(Optional Shift As Object = Nothing, Optional CopyOrigin As Object = Nothing)
+    Public Sub Insert(Optional Shift As Object = Nothing)
         Xl.InsertRowsAbove(Xl.RowCount())
     End Sub
 
